@@ -62,10 +62,10 @@ Module MinMax
         ''sonde 6 = prose 
         ''sonde 7 = pression
         ''sonde 8 = temperture sol + 1
-        ''sonde 9 = humidité du sol + 1
-        ''sonde 10 = temperture sol + 2
-        ''sonde 11 = humidité du sol + 2
-        ''sonde 12 = temperture sol + 3
+        ''sonde 9 = temperture sol + 2
+        ''sonde 10 = temperture sol + 3
+        ''sonde 11 = humidité du sol + 1
+        ''sonde 12 = humidité du sol + 2
         ''sonde 13 = humidité du sol + 3
         ''sonde 14 = vent moyen
         ''sonde 15 = ventmax
@@ -157,7 +157,7 @@ Module MinMax
             ' order by 1 sorts on the first selected column, tstamp, so limit 1 returns the newest
             ' day row. A NULL in any column makes its cast throw; the catch below logs it and
             ' keeps the slots read so far.
-            cmdeS = "select tstamp,recdateutc,recdatetz , t_in_mini,TStamp_t_in_mini  ,recdate_t_in_mini ,recdateTZ_t_in_mini,t_in_maxi,TStamp_t_in_maxi,recdate_t_in_maxi  ,recdateTZ_t_in_maxi ,t_out_mini ,TStamp_t_out_mini ,recdate_t_out_mini ,recdateTZ_t_out_mini ,t_out_maxi ,TStamp_t_out_maxi ,recdate_t_out_maxi,recdateTZ_t_out_maxi,h_in_mini ,TStamp_h_in_mini,recdate_h_in_mini,recdateTZ_h_in_mini,h_in_maxi ,TStamp_h_in_maxi ,recdate_h_in_maxi ,recdateTZ_h_in_maxi,h_out_mini ,TStamp_h_out_mini,recdate_h_out_mini ,recdateTZ_h_out_mini,h_out_maxi ,TStamp_h_out_maxi,recdate_h_out_maxi ,recdateTZ_h_out_maxi ,chill_mini,TStamp_chill_mini ,recdate_chill_mini ,recdateTZ_chill_mini,chill_maxi,TStamp_chill_maxi ,recdate_chill_maxi,recdateTZ_chill_maxi,dew_mini,TStamp_dew_mini ,recdate_dew_mini ,recdateTZ_dew_mini,dew_maxi,TStamp_dew_maxi,recdate_dew_maxi,recdateTZ_dew_maxi,bar_mini,TStamp_bar_mini,recdate_bar_mini,recdateTZ_bar_mini,bar_maxi,TStamp_bar_maxi,recdate_bar_maxi,recdateTZ_bar_maxi,soil1temperature_mini,TStamp_soil1temperature_mini,recdate_soil1temperature_mini,recdateTZ_soil1temperature_mini,soil1temperature_maxi,TStamp_soil1temperature_maxi,recdate_soil1temperature_maxi,recdateTZ_soil1temperature_maxi,soil2temperature_mini,TStamp_soil2temperature_mini,recdate_soil2temperature_mini,recdateTZ_soil2temperature_mini,soil2temperature_maxi,TStamp_soil2temperature_maxi,recdate_soil2temperature_maxi,recdateTZ_soil2temperature_maxi,soil3temperature_mini,TStamp_soil3temperature_mini,recdate_soil3temperature_mini,recdateTZ_soil3temperature_mini,soil3temperature_maxi,TStamp_soil3temperature_maxi,recdate_soil3temperature_maxi,recdateTZ_soil3temperature_maxi,soil1moisture_mini,TStamp_soil1moisture_mini,recdate_soil1moisture_mini,recdateTZ_soil1moisture_mini,soil1moisture_maxi,TStamp_soil1moisture_maxi,recdate_soil1moisture_maxi,recdateTZ_soil1moisture_maxi,soil2moisture_mini,TStamp_soil2moisture_mini,recdate_soil2moisture_mini,recdateTZ_soil2moisture_mini,soil2moisture_maxi,TStamp_soil2moisture_maxi,recdate_soil2moisture_maxi,recdateTZ_soil2moisture_maxi,soil3moisture_mini,TStamp_soil3moisture_mini,recdate_soil3moisture_mini,recdateTZ_soil3moisture_mini,soil3moisture_maxi,TStamp_soil3moisture_maxi,recdate_soil3moisture_maxi,recdateTZ_soil3moisture_maxi,vent_maxi,TStamp_vent_maxi ,recdate_vent_maxi,recdateTZ_vent_maxi,Gust_maxi,TStamp_Gust_maxi,recdate_Gust_maxi,recdateTZ_Gust_maxi,UV_maxi,TStamp_UV_maxi,recdate_UV_maxi,recdateTZ_UV_maxi,SolarRad_maxi,TStamp_SolarRad_maxi,recdate_SolarRad_maxi,recdateTZ_SolarRad_maxi,Rain_jour ,t_in_moy,t_out_moy,h_in_moy,h_out_moy,chill_moy,dew_moy,bar_moy,vent_moy,gust_moy,heat_mini,TStamp_heat_mini,recdate_heat_mini,recdateTZ_heat_mini,heat_maxi,TStamp_heat_maxi,recdate_heat_maxi,recdateTZ_heat_maxi,UV_Dose_jour,SolarRad_Jour,ET_jour,WindRun_Jour,DegDayHeat_Jour,DegDayCool_Jour from minimaxi" & WeatherDatabase.I_table & " order by 1 desc limit 1"
+            cmdeS = "select tstamp,recdateutc,recdatetz , t_in_mini,TStamp_t_in_mini  ,recdate_t_in_mini ,recdateTZ_t_in_mini,t_in_maxi,TStamp_t_in_maxi,recdate_t_in_maxi  ,recdateTZ_t_in_maxi ,t_out_mini ,TStamp_t_out_mini ,recdate_t_out_mini ,recdateTZ_t_out_mini ,t_out_maxi ,TStamp_t_out_maxi ,recdate_t_out_maxi,recdateTZ_t_out_maxi,h_in_mini ,TStamp_h_in_mini,recdate_h_in_mini,recdateTZ_h_in_mini,h_in_maxi ,TStamp_h_in_maxi ,recdate_h_in_maxi ,recdateTZ_h_in_maxi,h_out_mini ,TStamp_h_out_mini,recdate_h_out_mini ,recdateTZ_h_out_mini,h_out_maxi ,TStamp_h_out_maxi,recdate_h_out_maxi ,recdateTZ_h_out_maxi ,chill_mini,TStamp_chill_mini ,recdate_chill_mini ,recdateTZ_chill_mini,chill_maxi,TStamp_chill_maxi ,recdate_chill_maxi,recdateTZ_chill_maxi,dew_mini,TStamp_dew_mini ,recdate_dew_mini ,recdateTZ_dew_mini,dew_maxi,TStamp_dew_maxi,recdate_dew_maxi,recdateTZ_dew_maxi,bar_mini,TStamp_bar_mini,recdate_bar_mini,recdateTZ_bar_mini,bar_maxi,TStamp_bar_maxi,recdate_bar_maxi,recdateTZ_bar_maxi,soil1temperature_mini,TStamp_soil1temperature_mini,recdate_soil1temperature_mini,recdateTZ_soil1temperature_mini,soil1temperature_maxi,TStamp_soil1temperature_maxi,recdate_soil1temperature_maxi,recdateTZ_soil1temperature_maxi,soil2temperature_mini,TStamp_soil2temperature_mini,recdate_soil2temperature_mini,recdateTZ_soil2temperature_mini,soil2temperature_maxi,TStamp_soil2temperature_maxi,recdate_soil2temperature_maxi,recdateTZ_soil2temperature_maxi,soil3temperature_mini,TStamp_soil3temperature_mini,recdate_soil3temperature_mini,recdateTZ_soil3temperature_mini,soil3temperature_maxi,TStamp_soil3temperature_maxi,recdate_soil3temperature_maxi,recdateTZ_soil3temperature_maxi,soil1moisture_mini,TStamp_soil1moisture_mini,recdate_soil1moisture_mini,recdateTZ_soil1moisture_mini,soil1moisture_maxi,TStamp_soil1moisture_maxi,recdate_soil1moisture_maxi,recdateTZ_soil1moisture_maxi,soil2moisture_mini,TStamp_soil2moisture_mini,recdate_soil2moisture_mini,recdateTZ_soil2moisture_mini,soil2moisture_maxi,TStamp_soil2moisture_maxi,recdate_soil2moisture_maxi,recdateTZ_soil2moisture_maxi,soil3moisture_mini,TStamp_soil3moisture_mini,recdate_soil3moisture_mini,recdateTZ_soil3moisture_mini,soil3moisture_maxi,TStamp_soil3moisture_maxi,recdate_soil3moisture_maxi,recdateTZ_soil3moisture_maxi,vent_maxi,TStamp_vent_maxi ,recdate_vent_maxi,recdateTZ_vent_maxi,Gust_maxi,TStamp_Gust_maxi,recdate_Gust_maxi,recdateTZ_Gust_maxi,UV_maxi,TStamp_UV_maxi,recdate_UV_maxi,recdateTZ_UV_maxi,SolarRad_maxi,TStamp_SolarRad_maxi,recdate_SolarRad_maxi,recdateTZ_SolarRad_maxi,Rain_jour ,t_in_moy,t_out_moy,h_in_moy,h_out_moy,chill_moy,dew_moy,bar_moy,vent_moy,gust_moy,heat_mini,TStamp_heat_mini,recdate_heat_mini,recdateTZ_heat_mini,heat_maxi,TStamp_heat_maxi,recdate_heat_maxi,recdateTZ_heat_maxi,UV_Dose_jour,SolarRad_Jour,ET_jour,WindRun_Jour,DegDayHeat_Jour,DegDayCool_Jour from MiniMaxi" & WeatherDatabase.I_table & " order by 1 desc limit 1"
             cmd = New OdbcCommand(cmdeS, WeatherDatabase.Connection)
             Reader = cmd.ExecuteReader
             While Reader.Read
@@ -285,12 +285,12 @@ Module MinMax
                 SondeMin(11).Tstamp = CULng(Reader.Item("tstamp_soil1moisture_mini"))
 
 
-                SondeMax(11).ValSonde = CULng(Reader.Item("soil1moisture_maxi"))
+                SondeMax(11).ValSonde = CSng(Reader.Item("soil1moisture_maxi"))
                 SondeMax(11).RecDate = CULng(Reader.Item("RecDate_soil1moisture_maxi"))
                 SondeMax(11).RecDateTZ = CULng(Reader.Item("RecDatetz_soil1moisture_maxi"))
                 SondeMax(11).Tstamp = CULng(Reader.Item("tstamp_soil1moisture_maxi"))
 
-                SondeMin(12).ValSonde = CULng(Reader.Item("soil2moisture_mini"))
+                SondeMin(12).ValSonde = CSng(Reader.Item("soil2moisture_mini"))
                 SondeMin(12).RecDate = CULng(Reader.Item("RecDate_soil2moisture_mini"))
                 SondeMin(12).RecDateTZ = CULng(Reader.Item("RecDatetz_soil2moisture_mini"))
                 SondeMin(12).Tstamp = CULng(Reader.Item("tstamp_soil2moisture_mini"))
@@ -316,12 +316,12 @@ Module MinMax
                 SondeMax(14).Tstamp = CULng(Reader.Item("tstamp_vent_maxi"))
 
 
-                SondeMax(15).ValSonde = CULng(Reader.Item("gust_maxi"))
+                SondeMax(15).ValSonde = CSng(Reader.Item("gust_maxi"))
                 SondeMax(15).RecDate = CULng(Reader.Item("RecDate_gust_maxi"))
                 SondeMax(15).RecDateTZ = CULng(Reader.Item("RecDatetz_gust_maxi"))
                 SondeMax(15).Tstamp = CULng(Reader.Item("tstamp_gust_maxi"))
 
-                SondeMax(16).ValSonde = CULng(Reader.Item("uv_maxi"))
+                SondeMax(16).ValSonde = CSng(Reader.Item("uv_maxi"))
                 SondeMax(16).RecDate = CULng(Reader.Item("RecDate_uv_maxi"))
                 SondeMax(16).RecDateTZ = CULng(Reader.Item("RecDatetz_uv_maxi"))
                 SondeMax(16).Tstamp = CULng(Reader.Item("tstamp_uv_maxi"))
@@ -410,10 +410,10 @@ Module MinMax
                 Init_Sonde(WeatherDatabase.DataRecord.prose, 6)
                 Init_Sonde(WeatherDatabase.DataRecord.sealevelpressure, 7)
                 Init_Sonde(WeatherDatabase.DataRecord.soil1temperature, 8)
-                Init_Sonde(WeatherDatabase.DataRecord.soil1moisture, 9)
-                Init_Sonde(WeatherDatabase.DataRecord.soil2temperature, 10)
-                Init_Sonde(WeatherDatabase.DataRecord.soil2moisture, 11)
-                Init_Sonde(WeatherDatabase.DataRecord.soil3temperature, 12)
+                Init_Sonde(WeatherDatabase.DataRecord.soil1moisture, 11)
+                Init_Sonde(WeatherDatabase.DataRecord.soil2temperature, 9)
+                Init_Sonde(WeatherDatabase.DataRecord.soil2moisture, 12)
+                Init_Sonde(WeatherDatabase.DataRecord.soil3temperature, 10)
                 Init_Sonde(WeatherDatabase.DataRecord.soil3moisture, 13)
                 Init_Sonde(WeatherDatabase.DataRecord.windSpeed, 14)
                 Init_Sonde(WeatherDatabase.DataRecord.hiWindSpeed, 15)
@@ -443,10 +443,10 @@ Module MinMax
                 traite_Sonde(WeatherDatabase.DataRecord.prose, 6)
                 traite_Sonde(WeatherDatabase.DataRecord.sealevelpressure, 7)
                 traite_Sonde(WeatherDatabase.DataRecord.soil1temperature, 8)
-                traite_Sonde(WeatherDatabase.DataRecord.soil1moisture, 9)
-                traite_Sonde(WeatherDatabase.DataRecord.soil2temperature, 10)
-                traite_Sonde(WeatherDatabase.DataRecord.soil2moisture, 11)
-                traite_Sonde(WeatherDatabase.DataRecord.soil3temperature, 12)
+                traite_Sonde(WeatherDatabase.DataRecord.soil1moisture, 11)
+                traite_Sonde(WeatherDatabase.DataRecord.soil2temperature, 9)
+                traite_Sonde(WeatherDatabase.DataRecord.soil2moisture, 12)
+                traite_Sonde(WeatherDatabase.DataRecord.soil3temperature, 10)
                 traite_Sonde(WeatherDatabase.DataRecord.soil3moisture, 13)
                 traite_Sonde(WeatherDatabase.DataRecord.windSpeed, 14)
                 traite_Sonde(WeatherDatabase.DataRecord.hiWindSpeed, 15)
@@ -676,9 +676,9 @@ Module MinMax
             "recdate_heat_maxi = " & WeatherDatabase.FormatDecimal1(SondeMax(26).RecDate) & " ," & _
             "recdateTZ_heat_maxi = " & WeatherDatabase.FormatDecimal1(SondeMax(26).RecDateTZ) & " ," & _
             "hithsw = " & WeatherDatabase.FormatDecimal1(SondeMax(27).ValSonde) & " ," & _
-            "lowthsw = " & WeatherDatabase.FormatDecimal1(SondeMax(28).ValSonde) & " ," & _
+            "lowthsw = " & WeatherDatabase.FormatDecimal1(SondeMin(28).ValSonde) & " ," & _
             "hithw = " & WeatherDatabase.FormatDecimal1(SondeMax(29).ValSonde) & " ," & _
-            "lowthw = " & WeatherDatabase.FormatDecimal1(SondeMax(30).ValSonde) & " ," & _
+            "lowthw = " & WeatherDatabase.FormatDecimal1(SondeMin(30).ValSonde) & " ," & _
             "UV_Dose_jour = " & WeatherDatabase.FormatDecimal1(SondeJour(19).ValSonde) & " ," & _
             "SolarRad_Jour = " & WeatherDatabase.FormatDecimal1(SondeAvg(17).ValSonde) & " ," & _
             "ET_jour = " & WeatherDatabase.FormatDecimal4(SondeJour(20).ValSonde) & " ," & _
@@ -758,15 +758,15 @@ Module MinMax
             SondeAvg(7).ValSonde = CSng(Reader.Item(7))
             SondeAvg(14).ValSonde = CSng(Reader.Item(8))
             SondeAvg(15).ValSonde = CSng(Reader.Item(9))
-            ' Each total is the archived sum plus the current reading's own value. With 12.5 in
-            ' the archive and 0.3 in DataRecord.windrun, WindRun_Jour is written as 12.8.
-            SondeJour(25).ValSonde = CSng(Reader.Item(10)) + CSng(WeatherDatabase.DataRecord.windrun)
+            ' scharge_DB stores the current reading before MinMax runs, so each day total is the
+            ' archived sum alone: 12.5 in the archive gives a WindRun_Jour of 12.5.
+            SondeJour(25).ValSonde = CSng(Reader.Item(10))
             SondeJour(21).ValSonde = CSng(Reader.Item(11)) + CSng(WeatherDatabase.DataRecord.rain)
-            SondeJour(23).ValSonde = CSng(Reader.Item(12)) + CSng(WeatherDatabase.DataRecord.degdaysheating)
-            SondeJour(24).ValSonde = CSng(Reader.Item(13)) + CSng(WeatherDatabase.DataRecord.degdayscooling)
+            SondeJour(23).ValSonde = CSng(Reader.Item(12))
+            SondeJour(24).ValSonde = CSng(Reader.Item(13))
             SondeAvg(17).ValSonde = CSng(Reader.Item(14))
-            SondeJour(20).ValSonde = CSng(Reader.Item(15)) + CSng(WeatherDatabase.DataRecord.ET)
-            SondeJour(19).ValSonde = CSng(Reader.Item(16)) + CSng(WeatherDatabase.DataRecord.UV)
+            SondeJour(20).ValSonde = CSng(Reader.Item(15))
+            SondeJour(19).ValSonde = CSng(Reader.Item(16))
         Catch ex As Exception
             WeatherDatabase.WriteLog("calc_avg" & ex.ToString)
        

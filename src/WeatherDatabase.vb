@@ -642,6 +642,7 @@ fini:
                 Old_datarecord.degdaysheatingyearly = Reader("degdaysheatingyearly")
                 Old_datarecord.degdaysheatingmonthly = Reader("degdaysheatingmonthly")
                 Old_datarecord.degdaysheatingdaily = Reader("degdaysheatingdaily")
+                good = True
 
             Catch ex As Exception
                 good = False
@@ -921,7 +922,7 @@ fini:
 
             End If
 
-            sql = "select max(tstamp) as tstamp from minimaxi" + I_table + " ;"
+            sql = "select max(tstamp) as tstamp from MiniMaxi" + I_table + " ;"
 
             cmd = New OdbcCommand(sql, Connection)
             Reader = cmd.ExecuteReader()
@@ -933,7 +934,7 @@ fini:
 
             Reader.Close()
 
-            sql = "select t_in_mini as Tm,TStamp_t_in_mini as Tts, h_in_mini as Hm,TStamp_h_in_mini as Hts from minimaxi" + I_table + " where tstamp=" & CStr(TS_minimaxi) + " ;"
+            sql = "select t_in_mini as Tm,TStamp_t_in_mini as Tts, h_in_mini as Hm,TStamp_h_in_mini as Hts from MiniMaxi" + I_table + " where tstamp=" & CStr(TS_minimaxi) + " ;"
 
             cmd = New OdbcCommand(sql, Connection)
             Reader = cmd.ExecuteReader()
@@ -964,9 +965,7 @@ fini:
 
         Dim objTimeZone As TimeZone = TimeZone.CurrentTimeZone
 
-        TimeZoneOffset = CShort(objTimeZone.GetUtcOffset(LaDate).ToString.Substring(0, 2))
-
-        TimeZoneOffset = 1
+        TimeZoneOffset = CShort(objTimeZone.GetUtcOffset(LaDate).Hours)
 
 
     End Function
@@ -1136,7 +1135,7 @@ fini:
             End If
             DataRecord.inheatindex = DataRecord.insideTemp
             If DataRecord.insideTemp > 25 And DataRecord.insideHum > 40 Then
-                DataRecord.inheatindex = Humidex(DataRecord.insideTemp, DataRecord.prose)
+                DataRecord.inheatindex = Humidex(DataRecord.insideTemp, DataRecord.insidedewpoint)
             End If
 
             DataRecord.pressaltitude = PressAltitude(DataRecord.barometer)
