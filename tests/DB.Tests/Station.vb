@@ -30,7 +30,10 @@ Friend Module Station
         PluieTot = False
         Old_datarecord = New _DATARECORD
         DataRecord = New _DATARECORD
-        MinMax.CurrentRecord = New MinMax._MINMAX
+        ' The day-row state of the MinMax module, as a new process has it.
+        For Each field In GetType(WeatherDatabase).Assembly.GetType("DB.MinMax").GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
+            field.SetValue(Nothing, If(field.FieldType.IsValueType, Activator.CreateInstance(field.FieldType), Nothing))
+        Next
     End Sub
 
     ''' <summary>
