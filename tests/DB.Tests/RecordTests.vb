@@ -36,7 +36,7 @@ Public Class RecordTests
             Assert.Equal(Moon(.packedTime), .moonphase, 4)
             Assert.Equal(18 / 12 / 24, .degdaysheating, 5)
             Assert.Equal(0.0F, .degdayscooling)
-            ' One stored record in the last hour: a run of 20 km/h over an hour, rain of 0.2 an interval.
+            ' One stored record in the last hour makes nbRecPerHour 1: run and rain rate divide and multiply by it.
             Assert.Equal(20.0F, .windrun)
             Assert.Equal(0.2F, .hiRainRate)
             Assert.Equal(21.6667, .windrundaily, 3)
