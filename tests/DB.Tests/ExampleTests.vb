@@ -19,7 +19,6 @@ Public Class ExampleTests
     <Fact>
     Public Sub The_example_stores_the_shipped_records_and_skips_them_when_run_again()
         Fresh(PostgreSQL, "example")
-        Use(PostgreSQL, "example")
         Dim lines = RunExample()
         Assert.Equal(5, lines.Length)
         Assert.Contains("dew point 5.3, sea-level pressure 1014.3 hPa, rain today 0.0", lines(0))

@@ -27,7 +27,6 @@ Friend Module Station
         TriggerCool = 24
         LastDBTstamp = 0
         Recup_jour = False
-        PluieTot = False
         Old_datarecord = New _DATARECORD
         DataRecord = New _DATARECORD
         ' The day-row state of the MinMax module, as a new process has it.
