@@ -42,10 +42,9 @@ Module Program
             DataRecordLive = DataRecord.packedTime
 
             Calcul_standards()
-            scharge_DB()
 
-            ' A stored record is handed on to Old_datarecord and DataRecord starts afresh; a skipped one stays.
-            If DataRecord.packedTime <> 0 Then
+            ' scharge_DB hands a stored record on to Old_datarecord; a skipped one gives False.
+            If Not scharge_DB() Then
                 Console.WriteLine(f(0) & " skipped")
             Else
                 With Old_datarecord

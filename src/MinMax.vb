@@ -160,7 +160,7 @@ Module MinMax
             cmdeS = "select tstamp,recdateutc,recdatetz , t_in_mini,TStamp_t_in_mini  ,recdate_t_in_mini ,recdateTZ_t_in_mini,t_in_maxi,TStamp_t_in_maxi,recdate_t_in_maxi  ,recdateTZ_t_in_maxi ,t_out_mini ,TStamp_t_out_mini ,recdate_t_out_mini ,recdateTZ_t_out_mini ,t_out_maxi ,TStamp_t_out_maxi ,recdate_t_out_maxi,recdateTZ_t_out_maxi,h_in_mini ,TStamp_h_in_mini,recdate_h_in_mini,recdateTZ_h_in_mini,h_in_maxi ,TStamp_h_in_maxi ,recdate_h_in_maxi ,recdateTZ_h_in_maxi,h_out_mini ,TStamp_h_out_mini,recdate_h_out_mini ,recdateTZ_h_out_mini,h_out_maxi ,TStamp_h_out_maxi,recdate_h_out_maxi ,recdateTZ_h_out_maxi ,chill_mini,TStamp_chill_mini ,recdate_chill_mini ,recdateTZ_chill_mini,chill_maxi,TStamp_chill_maxi ,recdate_chill_maxi,recdateTZ_chill_maxi,dew_mini,TStamp_dew_mini ,recdate_dew_mini ,recdateTZ_dew_mini,dew_maxi,TStamp_dew_maxi,recdate_dew_maxi,recdateTZ_dew_maxi,bar_mini,TStamp_bar_mini,recdate_bar_mini,recdateTZ_bar_mini,bar_maxi,TStamp_bar_maxi,recdate_bar_maxi,recdateTZ_bar_maxi,soil1temperature_mini,TStamp_soil1temperature_mini,recdate_soil1temperature_mini,recdateTZ_soil1temperature_mini,soil1temperature_maxi,TStamp_soil1temperature_maxi,recdate_soil1temperature_maxi,recdateTZ_soil1temperature_maxi,soil2temperature_mini,TStamp_soil2temperature_mini,recdate_soil2temperature_mini,recdateTZ_soil2temperature_mini,soil2temperature_maxi,TStamp_soil2temperature_maxi,recdate_soil2temperature_maxi,recdateTZ_soil2temperature_maxi,soil3temperature_mini,TStamp_soil3temperature_mini,recdate_soil3temperature_mini,recdateTZ_soil3temperature_mini,soil3temperature_maxi,TStamp_soil3temperature_maxi,recdate_soil3temperature_maxi,recdateTZ_soil3temperature_maxi,soil1moisture_mini,TStamp_soil1moisture_mini,recdate_soil1moisture_mini,recdateTZ_soil1moisture_mini,soil1moisture_maxi,TStamp_soil1moisture_maxi,recdate_soil1moisture_maxi,recdateTZ_soil1moisture_maxi,soil2moisture_mini,TStamp_soil2moisture_mini,recdate_soil2moisture_mini,recdateTZ_soil2moisture_mini,soil2moisture_maxi,TStamp_soil2moisture_maxi,recdate_soil2moisture_maxi,recdateTZ_soil2moisture_maxi,soil3moisture_mini,TStamp_soil3moisture_mini,recdate_soil3moisture_mini,recdateTZ_soil3moisture_mini,soil3moisture_maxi,TStamp_soil3moisture_maxi,recdate_soil3moisture_maxi,recdateTZ_soil3moisture_maxi,vent_maxi,TStamp_vent_maxi ,recdate_vent_maxi,recdateTZ_vent_maxi,Gust_maxi,TStamp_Gust_maxi,recdate_Gust_maxi,recdateTZ_Gust_maxi,UV_maxi,TStamp_UV_maxi,recdate_UV_maxi,recdateTZ_UV_maxi,SolarRad_maxi,TStamp_SolarRad_maxi,recdate_SolarRad_maxi,recdateTZ_SolarRad_maxi,Rain_jour ,t_in_moy,t_out_moy,h_in_moy,h_out_moy,chill_moy,dew_moy,bar_moy,vent_moy,gust_moy,heat_mini,TStamp_heat_mini,recdate_heat_mini,recdateTZ_heat_mini,heat_maxi,TStamp_heat_maxi,recdate_heat_maxi,recdateTZ_heat_maxi,UV_Dose_jour,SolarRad_Jour,ET_jour,WindRun_Jour,DegDayHeat_Jour,DegDayCool_Jour from MiniMaxi" & WeatherDatabase.I_table & " order by 1 desc limit 1"
             cmd = New OdbcCommand(cmdeS, WeatherDatabase.Connection)
             Reader = cmd.ExecuteReader
-            While Reader.Read
+            If Reader.Read Then
                 ' ReDim without Preserve allocates new zero-filled arrays. Any slot not read from
                 ' the row below keeps Tstamp = 0, and traite_Sonde seeds its minimum on the next
                 ' reading.
@@ -346,7 +346,7 @@ Module MinMax
                 ' CurrentRecord.Tstamp is still 0, the filter in Get_MinMax matches every row and
                 ' the newest is taken.
                 Get_MinMax()
-            End While
+            End If
         Catch ex As Exception
             WeatherDatabase.WriteLog("recup_minmax" & vbCr & ex.ToString & vbCr)
         End Try
@@ -419,7 +419,7 @@ Module MinMax
                 Init_Sonde(WeatherDatabase.DataRecord.hiWindSpeed, 15)
                 Init_Sonde(WeatherDatabase.DataRecord.hiUV, 16)
                 Init_Sonde(WeatherDatabase.DataRecord.hisolarRad, 17)
-                Init_Sonde(WeatherDatabase.DataRecord.solarRad, 17)
+                Init_Sonde(WeatherDatabase.DataRecord.solarRad, 18)
                 Init_Sonde(WeatherDatabase.DataRecord.rain, 18)
                 Init_Sonde(WeatherDatabase.DataRecord.UV, 19)
                 Init_Sonde(WeatherDatabase.DataRecord.ET, 20)

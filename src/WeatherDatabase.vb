@@ -243,7 +243,8 @@ Public Class WeatherDatabase
 
             ' Records at or before the newest stored timestamp, NaN temperatures and negative
             ' humidity jump straight to fini. That path skips MinMax, the record reset and the
-            ' disconnect, so DataRecord still holds this record and the connection stays open.
+            ' disconnect, so DataRecord still holds this record, the connection stays open and
+            ' the result is False.
             If DataRecord.packedTime <= LastDBTstamp Then GoTo fini
 
             If Single.IsNaN(DataRecord.outsideTemp) Then GoTo fini
@@ -293,6 +294,7 @@ Public Class WeatherDatabase
         GC.Collect()
 
 fini:
+        Return erreur
     End Function
 
     Public Shared Sub DéConnexion_DB()
@@ -941,7 +943,7 @@ fini:
 
             Reader.Read()
 
-            If CULng(Reader("Tm")) = 0 And CSng(Reader("Tts")) = 0 And CSng(Reader("Hm")) = 0 And CSng(Reader("Hts")) = 0 Then
+            If CSng(Reader("Tm")) = 0 And CSng(Reader("Tts")) = 0 And CSng(Reader("Hm")) = 0 And CSng(Reader("Hts")) = 0 Then
                 Reader.Close()
 
                 DéConnexion_DB()
@@ -972,8 +974,8 @@ fini:
 
 
     ''' <summary>
-    ''' Recdate must be at least 12 characters in the form yyyyMMddHHmm. Seconds are always 0. Both
-    ''' the stamp and the epoch go through ToUniversalTime as local times.
+    ''' Recdate must be at least 12 characters in the form yyyyMMddHHmm. Seconds are always 0. The
+    ''' stamp goes through ToUniversalTime as a local time; the epoch is already UTC.
     ''' </summary>
     Public Shared Function Dat2Ts(ByRef Recdate As String) As UInt64
 
@@ -981,8 +983,6 @@ fini:
         Dim dt As Date = New Date(Recdate.Substring(0, 4), Recdate.Substring(4, 2), Recdate.Substring(6, 2), Recdate.Substring(8, 2), Recdate.Substring(10, 2), 0)
         dt1 = dt.ToUniversalTime
         Dim dt2 As New Date(1970, 1, 1, 0, 0, 0)
-        dt = dt2
-        dt2 = dt.ToUniversalTime
 
 
         Return CULng(DateDiff(DateInterval.Second, dt2, dt1))
@@ -991,17 +991,15 @@ fini:
     End Function
 
     ''' <summary>
-    ''' The wall time is used as given, so the result counts local seconds from the converted epoch.
+    ''' The wall time is taken as UTC, so the result counts its seconds from the epoch.
     ''' </summary>
     Public Shared Function Dat2TsTZ(ByRef Recdate As String) As UInt64
 
         Dim dt As Date = New Date(Recdate.Substring(0, 4), Recdate.Substring(4, 2), Recdate.Substring(6, 2), Recdate.Substring(8, 2), Recdate.Substring(10, 2), 0)
         Dim dt2 As New Date(1970, 1, 1, 0, 0, 0)
-        Dim dt3 As Date
-        dt3 = dt2.ToUniversalTime
 
 
-        Return CULng(DateDiff(DateInterval.Second, dt3, dt))
+        Return CULng(DateDiff(DateInterval.Second, dt2, dt))
 
 
     End Function

@@ -8,11 +8,16 @@ Public Class FormulaTests
 
     <Fact>
     Public Sub Dates_convert_between_local_stamps_and_timestamps()
-        ' Both Dat2Ts and its epoch are taken as Paris times (UTC+1 in winter and in 1970).
-        Assert.Equal(1768478400UL, Dat2Ts("202601151200"))
-        Assert.Equal(1768478400UL + 3600UL, Dat2TsTZ("202601151200"))
+        ' Dat2Ts takes a Paris time (UTC+1 in winter, UTC+2 in summer), Dat2TsTZ a UTC time.
+        Assert.Equal(1768478400UL - 3600UL, Dat2Ts("202601151200"))
+        Assert.Equal(1782901800UL, Dat2Ts("202607011230"))
+        Assert.Equal(1768478400UL, Dat2TsTZ("202601151200"))
         Assert.Equal("202601151200", Ts2Dat(1768478400UL))
         Assert.Equal("202601151300", Ts2DatTZ(1768478400UL))
+        For Each stamp In {"202601151200", "202607011230"}
+            Assert.Equal(stamp, Ts2DatTZ(Dat2Ts(stamp)))
+            Assert.Equal(Dat2Ts(stamp), Dat2TsTZ(Ts2Dat(Dat2Ts(stamp))))
+        Next
         Assert.Equal(CShort(1), TimeZoneOffset(New Date(2026, 1, 15)))
         Assert.Equal(CShort(2), TimeZoneOffset(New Date(2026, 7, 15)))
     End Sub

@@ -88,10 +88,10 @@ Public Class RecordTests
     Public Sub Scharge_DB_stores_the_record_and_hands_it_on()
         Fresh(PostgreSQL, "vp2")
         Dim rec = Cold("202601151200")
-        Store(rec)
+        Assert.True(Store(rec))
         Dim row = Assert.Single(Rows("select * from vp2"))
         Assert.Equal(CLng(rec.packedTime), row("tstamp"))
-        Assert.Equal(202601151300L, row("recdatetz"))
+        Assert.Equal(202601151200L, row("recdatetz"))
         Assert.Equal(-3.0F, row("dewpoint"))
         Assert.Equal(29.8F, row("indoorheatindex"))
         Assert.Equal(1012.0F, row("sealevelpressure"))
@@ -112,7 +112,7 @@ Public Class RecordTests
         rec.outsideTemp = temperature
         rec.outsideHum = humidity
         If stored <> "" Then LastDBTstamp = rec.packedTime
-        Store(rec)
+        Assert.False(Store(rec))
         Assert.Empty(Rows("select tstamp from vp2"))
         Assert.Empty(Rows("select tstamp from MiniMaxivp2"))
         Assert.Equal(rec.packedTime, DataRecord.packedTime)
@@ -131,11 +131,13 @@ Public Class RecordTests
     <Fact>
     Public Sub The_day_row_holds_the_extremes_and_the_archive_totals_of_the_day()
         Fresh(PostgreSQL, "vp2")
-        For Each r In {("1200", 10.0F, 3.0F, 5.0F), ("1205", 8.0F, 2.0F, 6.0F), ("1210", 12.0F, 2.5F, 4.0F)}
+        For Each r In {("1200", 10.0F, 3.0F, 5.0F, 150.0F), ("1205", 8.0F, 2.0F, 6.0F, 90.0F), ("1210", 12.0F, 2.5F, 4.0F, 120.0F)}
             Dim rec = Record("20260115" & r.Item1)
             rec.outsideTemp = r.Item2
             rec.lowTHSW = r.Item3
             rec.hiTHSW = r.Item4
+            rec.hisolarRad = r.Item5
+            rec.solarRad = 100
             rec.soil1temperature = 5 : rec.soil2temperature = 6 : rec.soil3temperature = 7
             rec.soil1moisture = 30 : rec.soil2moisture = 40 : rec.soil3moisture = 50
             rec.rain = 0.2 : rec.ET = 0.01 : rec.UV = 2
@@ -147,6 +149,8 @@ Public Class RecordTests
         Assert.Equal({8.0F, 12.0F, 10.0F}, {day("t_out_mini"), day("t_out_maxi"), day("t_out_moy")})
         Assert.Equal(CLng(Dat2Ts("202601151205")), day("tstamp_t_out_mini"))
         Assert.Equal({2.0F, 6.0F}, {day("lowthsw"), day("hithsw")})
+        ' SolarRad_maxi is the day's highest hisolarRad, here that of its first record.
+        Assert.Equal(150.0F, day("solarrad_maxi"))
         Assert.Equal({5.0F, 6.0F, 7.0F}, {day("soil1temperature_mini"), day("soil2temperature_mini"), day("soil3temperature_maxi")})
         Assert.Equal({30.0F, 40.0F, 50.0F}, {day("soil1moisture_mini"), day("soil2moisture_maxi"), day("soil3moisture_mini")})
         Assert.Equal(CSng(last("rain_daily")), CSng(day("rain_jour")), 4)
@@ -160,16 +164,20 @@ Public Class RecordTests
     Public Sub A_new_day_starts_a_new_day_row()
         Fresh(PostgreSQL, "vp2")
         Store(Record("202601151000"))
-        Dim rec = Record("202601151100")
+        ' Local 23:30 and 00:30: the day rolls over at local midnight.
+        Dim rec = Record("202601152330")
         rec.outsideTemp = 4
+        rec.rain = 0.2
         Store(rec)
-        rec = Record("202601161000")
+        rec = Record("202601160030")
         rec.outsideTemp = 6
+        rec.rain = 0.4
         Store(rec)
         Dim days = Rows("select t_out_mini, t_out_maxi from MiniMaxivp2 order by tstamp")
         Assert.Equal(2, days.Count)
         Assert.Equal({4.0F, 10.0F}, {days(0)("t_out_mini"), days(0)("t_out_maxi")})
         Assert.Equal({6.0F, 6.0F}, {days(1)("t_out_mini"), days(1)("t_out_maxi")})
+        Assert.Equal(0.4F, Old_datarecord.rain_daily)
     End Sub
 
     <Theory>
@@ -181,11 +189,15 @@ Public Class RecordTests
             Dim rec = Record("20260115" & r.Item1)
             rec.hiUV = r.Item2
             rec.hiWindSpeed = r.Item3
+            ' An indoor minimum below 0 still makes a filled day row for Check_minimaxi.
+            rec.insideTemp = -2
             Store(rec)
         Next
         Use(drv, "vp2")
         LastDBTstamp = TestTS1()
+        METEO_LOG = IO.Path.GetTempFileName()
         WeatherDatabase.recup_minmax()
+        Assert.DoesNotContain("recup_minmax", IO.File.ReadAllText(METEO_LOG))
         Dim last = Record("202601151210")
         last.hiUV = 4.2
         last.outsideTemp = 11
@@ -203,7 +215,7 @@ Public Class RecordTests
         Store(Cold("202601151205"))
         Use(PostgreSQL, "vp2")
         Assert.Equal(Dat2Ts("202601151205"), TestTS1())
-        Assert.Equal(202601151305UL, Old_datarecord.recdateTZ)
+        Assert.Equal(202601151205UL, Old_datarecord.recdateTZ)
         Assert.Equal({0.4F, 0.4F, 0.4F}, {Old_datarecord.rain_total, Old_datarecord.rain_yearly, Old_datarecord.rain_daily})
         Assert.Equal(21.7F, Old_datarecord.windrundaily)
         Assert.True(Last_DB_DATA())

@@ -83,14 +83,15 @@ Friend Module Station
     End Function
 
     ''' <summary>
-    ''' Hands the record to the library as the caller does: Calcul_standards, then scharge_DB.
+    ''' Hands the record to the library as the caller does: Calcul_standards, then scharge_DB, whose
+    ''' result it returns.
     ''' </summary>
-    Public Sub Store(rec As _DATARECORD)
+    Public Function Store(rec As _DATARECORD) As Boolean
         DataRecord = rec
         DataRecordLive = rec.packedTime
         Calcul_standards()
-        scharge_DB()
-    End Sub
+        Return scharge_DB()
+    End Function
 
     ''' <summary>
     ''' The rows of a query, run on a connection of the test's own, each as column name to value.
