@@ -344,13 +344,16 @@ Module MinMax
 
                 ' Sets CurrentRecord from the stored row so later UPDATEs target it. While
                 ' CurrentRecord.Tstamp is still 0, the filter in Get_MinMax matches every row and
-                ' the newest is taken.
+                ' the newest is taken. Get_MinMax puts its own reader in Reader, so this one is
+                ' closed first.
+                Reader.Close()
                 Get_MinMax()
             End If
         Catch ex As Exception
             WeatherDatabase.WriteLog("recup_minmax" & vbCr & ex.ToString & vbCr)
         End Try
-        Reader.Close()
+        ' Without a connection no reader may have been opened yet.
+        If Reader IsNot Nothing Then Reader.Close()
 
     End Sub
     ''' <summary>
@@ -708,9 +711,9 @@ Module MinMax
                     cmdeS = " USE " & WeatherDatabase.I_db
                     cmd = New OdbcCommand(cmdeS, WeatherDatabase.Connection)
                     cmd.ExecuteNonQuery()
-                    cmd = New OdbcCommand(CmdeMini, WeatherDatabase.Connection)
-                    cmd.ExecuteNonQuery()
                 End If
+                cmd = New OdbcCommand(CmdeMini, WeatherDatabase.Connection)
+                cmd.ExecuteNonQuery()
             Catch ex2 As Exception
                 Dim mess As String
                 mess = MsgBox("Erreur base de données  non récupérable TABLE MiniMaxi" & WeatherDatabase.I_table & vbCr & "perte d'accès à la base de données" & vbCr & "Arrêt de l'application", vbOKOnly, "Base de données").ToString
@@ -767,6 +770,7 @@ Module MinMax
             SondeAvg(17).ValSonde = CSng(Reader.Item(14))
             SondeJour(20).ValSonde = CSng(Reader.Item(15))
             SondeJour(19).ValSonde = CSng(Reader.Item(16))
+            Reader.Close()
         Catch ex As Exception
             WeatherDatabase.WriteLog("calc_avg" & ex.ToString)
        

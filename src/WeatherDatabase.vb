@@ -485,7 +485,8 @@ fini:
             cmd.ExecuteNonQuery()
         Catch exp As Exception
             response = MsgBox("La table existe mais est sans doute vide" & vbCr & "Voulez-vous la détruire ?", style, "Erreur")
-            ' The create is retried after dropping both tables.
+            If response = MsgBoxResult.No Then Return False
+            ' On Yes, the create is retried after dropping both tables.
             ordreD = "drop table " + I_table + ";"
             ordreDMM = "drop table MiniMaxi" + I_table + ";"
             Try
@@ -506,6 +507,9 @@ fini:
                 End Try
                 cmd = New OdbcCommand(Lacde, Connection)
                 cmd.ExecuteNonQuery()
+                ' The table is made: MiniMaxi follows, as after a first create that succeeds.
+                NouvelleTableMiniMaxi()
+                Return True
 
             Catch ex As Exception
                 response = MsgBox("La table n'a pas pu être créée !!!" & vbCr & ex.ToString, MsgBoxStyle.Critical, "Erreur critique")
@@ -766,9 +770,8 @@ fini:
 
             Reader.Read()
 
-            ' A NULL sum cannot be assigned to a Single, so an empty window lands in the catch and
-            ' returns 0.
-            Pluie24H = Reader("rain")
+            ' An empty window gives a NULL sum, which leaves the result at 0.
+            If Not IsDBNull(Reader("rain")) Then Pluie24H = Reader("rain")
 
             If IsDBNull(Pluie24H) Then
 
@@ -816,6 +819,7 @@ fini:
 
         Catch ex As Exception
 
+            If Reader IsNot Nothing Then Reader.Close()
             Baro3H = 0
 
         End Try
@@ -832,9 +836,8 @@ fini:
 
         Try
 
-            ' "order by 1" sorts on outdoortemperature, the only selected column, so the lowest
-            ' value at or after DataRecordLive is returned. No row gives 0.
-            Dim sql As String = "select outdoortemperature from " + I_table + " where tstamp >= " & CStr(DataRecordLive) + " order by 1 asc limit 1;"
+            ' The newest value at or after DataRecordLive is returned. No row gives 0.
+            Dim sql As String = "select outdoortemperature from " + I_table + " where tstamp >= " & CStr(DataRecordLive) + " order by tstamp desc limit 1;"
 
             cmd = New OdbcCommand(sql, Connection)
             Reader = cmd.ExecuteReader()
@@ -898,7 +901,7 @@ fini:
                 End If
 
             Catch ex As Exception
-
+                If Reader IsNot Nothing Then Reader.Close()
             End Try
         Next
         NouvelleTable()

@@ -59,6 +59,28 @@ Public Class ConnectionTests
         End If
     End Sub
 
+    <Theory>
+    <InlineData(DialogResult.No, False, 1)>
+    <InlineData(DialogResult.Yes, True, 0)>
+    Public Sub When_the_create_fails_No_keeps_both_tables_and_Yes_creates_both_afresh(answer As DialogResult, created As Boolean, rowsLeft As Integer)
+        Fresh(PostgreSQL, "vp2")
+        Store(Record("202601151200"))
+        ' Views on both tables make the first drops, and so the create, fail; they are gone by the
+        ' time the question "destroy them?" is answered.
+        Rows("create view blockvp2 as select * from vp2; create view blockminimaxivp2 as select * from MiniMaxivp2")
+        Assert.True(Connexion_DB())
+        Dim result = Not created
+        Dim dialogs = Answering(Function(title)
+                                    If title <> "Erreur" Then Return DialogResult.Yes
+                                    Rows("drop view if exists blockvp2; drop view if exists blockminimaxivp2")
+                                    Return answer
+                                End Function, Sub() result = NouvelleTable())
+        Assert.Equal({"Création de la table", "Erreur"}, dialogs)
+        Assert.Equal(created, result)
+        Assert.Equal(rowsLeft, Rows("select tstamp from vp2").Count)
+        Assert.Equal(rowsLeft, Rows("select tstamp from MiniMaxivp2").Count)
+    End Sub
+
     <Fact>
     Public Sub WriteLog_appends_a_line_to_the_log()
         METEO_LOG = IO.Path.GetTempFileName()

@@ -209,6 +209,18 @@ Public Class RecordTests
     End Sub
 
     <Fact>
+    Public Sub A_restore_that_cannot_connect_is_logged()
+        Use(PostgreSQL, "vp2")
+        DéConnexion_DB()
+        I_pw = "wrong-pw"
+        METEO_LOG = IO.Path.GetTempFileName()
+        ' As at the start of a process: no reader opened yet.
+        Reader = Nothing
+        Answering(DialogResult.OK, Sub() WeatherDatabase.recup_minmax())
+        Assert.Contains("recup_minmax", IO.File.ReadAllText(METEO_LOG))
+    End Sub
+
+    <Fact>
     Public Sub TestTS1_gives_the_newest_tstamp_and_reloads_its_totals()
         Fresh(PostgreSQL, "vp2")
         Store(Cold("202601151200"))

@@ -48,12 +48,19 @@ Friend Module Station
     ''' Runs the call, answering each dialog it opens with the given button; returns their titles.
     ''' </summary>
     Public Function Answering(answer As DialogResult, libraryCall As Action) As List(Of String)
+        Return Answering(Function(title) answer, libraryCall)
+    End Function
+
+    ''' <summary>
+    ''' Runs the call, answering each dialog it opens with the button that answer gives for its title.
+    ''' </summary>
+    Public Function Answering(answer As Func(Of String, DialogResult), libraryCall As Action) As List(Of String)
         Dim titles As New List(Of String)
         Using timer As New Timer With {.Interval = 100}
             AddHandler timer.Tick, Sub()
                                        For Each dialog As Form In Application.OpenForms.Cast(Of Form).ToList()
                                            titles.Add(dialog.Text)
-                                           dialog.DialogResult = answer
+                                           dialog.DialogResult = answer(dialog.Text)
                                        Next
                                    End Sub
             timer.Start()
