@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 1, 2 and 9: connecting in each form, a failed connection, creating the tables, the log.
+''' Connecting in each form, a failed connection, creating the tables, the log.
 ''' </summary>
 Public Class ConnectionTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 13: the example does the caller's part on its shipped records.
+''' The example does the caller's part on its shipped records.
 ''' </summary>
 Public Class ExampleTests
 

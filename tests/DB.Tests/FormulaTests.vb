@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.Threading
 
 ''' <summary>
-''' Jobs 10 to 12: dates, units and formulas, SQL literals. The test command pins TZ=Europe/Paris.
+''' Dates, units and formulas, SQL literals. The test command pins TZ=Europe/Paris.
 ''' </summary>
 Public Class FormulaTests
 

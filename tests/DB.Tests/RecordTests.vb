@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 3 to 8: start-up, derived values, storing a record, the day row, its restore, the archive
+''' Start-up, derived values, storing a record, the day row, its restore, the archive
 ''' queries. Records are 2026-01-15 local times unless a test says otherwise.
 ''' </summary>
 Public Class RecordTests
