@@ -485,8 +485,7 @@ Module MinMax
         ''******************CREATION DE LA LIGNE************************
         Dim CmdeMini As String
         CmdeMini = ""
-        ' State 1 is ConnectionState.Open.
-        If WeatherDatabase.Connection.State <> 1 Then WeatherDatabase.Connexion_DB()
+        If WeatherDatabase.Connection.State <> Data.ConnectionState.Open Then WeatherDatabase.Connexion_DB()
         ' Drivers whose name starts with "My" get a USE statement first to select I_db. I_drv
         ' needs at least two characters or Substring throws, and here that call sits outside any
         ' Try.
@@ -526,7 +525,7 @@ Module MinMax
         Dim cmdeS As String
         Dim CmdeMini As String
         CmdeMini = ""
-        If WeatherDatabase.Connection.State <> 1 Then WeatherDatabase.Connexion_DB()
+        If WeatherDatabase.Connection.State <> Data.ConnectionState.Open Then WeatherDatabase.Connexion_DB()
         Try
             If WeatherDatabase.I_drv.Substring(0, 2) = "My" Then
               
@@ -692,15 +691,14 @@ Module MinMax
 
             cmd.ExecuteNonQuery()
         Catch ex As Exception
-            Dim reponse As String
             '*********************tentative de remise en route
-            reponse = MsgBox("Erreur  base de données *" & vbCr & CmdeMini & vbCr & ex.ToString & vbCr & "perte d'accès à la base de données" & vbCr & "Tentative de reprise", vbOKOnly, "Base de données").ToString
+            MsgBox("Erreur  base de données *" & vbCr & CmdeMini & vbCr & ex.ToString & vbCr & "perte d'accès à la base de données" & vbCr & "Tentative de reprise", vbOKOnly, "Base de données")
             WeatherDatabase.WriteLog("Erreur  base de données *" & vbCr & CmdeMini & vbCr & ex.ToString & vbCr & "perte d'accès à la base de données" & vbCr & "Tentative de reprise")
 
             ' Up to 10 reconnect attempts with a 10 s sleep after each, so this thread can block
             ' for about 100 s. The loop ends early once the connection reports Open.
             Dim comptage As Short = 0
-            While WeatherDatabase.Connection.State <> 1
+            While WeatherDatabase.Connection.State <> Data.ConnectionState.Open
                 WeatherDatabase.Connexion_DB()
                 comptage += 1
                 Threading.Thread.Sleep(10000)
@@ -715,8 +713,7 @@ Module MinMax
                 cmd = New OdbcCommand(CmdeMini, WeatherDatabase.Connection)
                 cmd.ExecuteNonQuery()
             Catch ex2 As Exception
-                Dim mess As String
-                mess = MsgBox("Erreur base de données  non récupérable TABLE MiniMaxi" & WeatherDatabase.I_table & vbCr & "perte d'accès à la base de données" & vbCr & "Arrêt de l'application", vbOKOnly, "Base de données").ToString
+                MsgBox("Erreur base de données  non récupérable TABLE MiniMaxi" & WeatherDatabase.I_table & vbCr & "perte d'accès à la base de données" & vbCr & "Arrêt de l'application", vbOKOnly, "Base de données")
                 WeatherDatabase.WriteLog("Erreur base de données  non récupérable TABLE MiniMaxi" & vbCr & CmdeMini & vbCr & ex2.ToString & vbCr & "perte d'accès à la base de données" & vbCr & "Arrêt de l'application")
                 ' HS marks the database as lost. The routine returns without writing this reading.
                 WeatherDatabase.HS = True
@@ -736,7 +733,7 @@ Module MinMax
         ReDim SondeAvg(30)
         Dim cmdeS As String
         cmdeS = ""
-        If WeatherDatabase.Connection.State <> 1 Then WeatherDatabase.Connexion_DB()
+        If WeatherDatabase.Connection.State <> Data.ConnectionState.Open Then WeatherDatabase.Connexion_DB()
 
         ' This reads the raw table named by I_table alone, not MiniMaxi, and covers every archived
         ' record from the day row's Tstamp onward. Column 0 and column 11 both sum instantrain;
@@ -764,7 +761,7 @@ Module MinMax
             ' scharge_DB stores the current reading before MinMax runs, so each day total is the
             ' archived sum alone: 12.5 in the archive gives a WindRun_Jour of 12.5.
             SondeJour(25).ValSonde = CSng(Reader.Item(10))
-            SondeJour(21).ValSonde = CSng(Reader.Item(11)) + CSng(WeatherDatabase.DataRecord.rain)
+            SondeJour(21).ValSonde = CSng(Reader.Item(11)) + WeatherDatabase.DataRecord.rain
             SondeJour(23).ValSonde = CSng(Reader.Item(12))
             SondeJour(24).ValSonde = CSng(Reader.Item(13))
             SondeAvg(17).ValSonde = CSng(Reader.Item(14))
@@ -786,7 +783,7 @@ Module MinMax
 
         Dim cmdeS As String
         cmdeS = ""
-        If WeatherDatabase.Connection.State <> 1 Then WeatherDatabase.Connexion_DB()
+        If WeatherDatabase.Connection.State <> Data.ConnectionState.Open Then WeatherDatabase.Connexion_DB()
         cmdeS = "SELECT  tstamp,recdateutc,recdatetz FROM MiniMaxi" & WeatherDatabase.I_table & " WHERE TStamp >= " & CStr(CurrentRecord.Tstamp) & " order by 1 desc;"
         Try
             cmd = New OdbcCommand(cmdeS, WeatherDatabase.Connection)
