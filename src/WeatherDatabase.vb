@@ -210,7 +210,7 @@ Public Class WeatherDatabase
     End Function
     Public Shared Function FormatDecimal(ByVal Valeur_A_Valider As Double, nbDec As Integer) As String
 
-        Return (Replace(Math.Round(Valeur_A_Valider, CShort(nbDec)), ",", "."))
+        Return (Replace(Math.Round(Valeur_A_Valider, nbDec), ",", "."))
 
     End Function
     ''' <summary>
@@ -218,11 +218,7 @@ Public Class WeatherDatabase
     ''' </summary>
     Public Shared Function ToLocalDecimal(ByVal Valeur_A_Valider As String) As String
 
-        Dim temp As String
-        temp = Valeur_A_Valider
-        temp = Replace(temp, ".", ",")
-
-        Return temp
+        Return Replace(Valeur_A_Valider, ".", ",")
 
     End Function
 
@@ -316,7 +312,6 @@ fini:
 
 
     Public Shared Function Connexion_DB() As Boolean
-        Dim ex As Exception = Nothing
 
         Dim compteur As Short
         Dim strSQL As String
@@ -365,15 +360,12 @@ fini:
 
                 Return True
 
-            Catch exeption As Exception
-                ex = exeption
-                Dim txt As String = ex.ToString()
+            Catch ex As Exception
                 ' The password is masked in the log copy of the connection string.
                 WriteLog(Now.ToString & "Connection KO, paramètres invalides" & vbCr & Replace(Connection.ConnectionString, I_pw, "****") & vbCr & ex.ToString)
                 Dim style As MsgBoxStyle
-                Dim response As MsgBoxResult
                 style = MsgBoxStyle.OkOnly + MsgBoxStyle.Information
-                response = MsgBox("Connection KO, paramètres invalides" & vbCr & Connection.ConnectionString & vbCr & ex.ToString, style, "OK")   ' Display message.
+                MsgBox("Connection KO, paramètres invalides" & vbCr & Connection.ConnectionString & vbCr & ex.ToString, style, "OK")   ' Display message.
 
                 Connection = Nothing
 
@@ -1010,9 +1002,7 @@ fini:
 
     Public Shared Function Ts2Dat(ByRef _UnixTimeStamp As UInt64) As String
         'retourne une chaine de caractére depuis le timestamp
-        Dim dString As Date = New Date(1970, 1, 1, 0, 0, 0)
-        Dim datenew As Date = dString
-        Dim Newdate As Date = datenew.AddSeconds(_UnixTimeStamp)
+        Dim Newdate As Date = New Date(1970, 1, 1, 0, 0, 0).AddSeconds(_UnixTimeStamp)
 
 
         Return Format(Newdate, "yyyyMMddHHmm")
@@ -1023,9 +1013,7 @@ fini:
     ''' </summary>
     Public Shared Function Ts2DatTZ(ByRef _UnixTimeStamp As UInt64) As String
         'retourne une chaine de caractére depuis le timestamp
-        Dim dString As Date = New Date(1970, 1, 1, 0, 0, 0)
-        Dim datenew As Date = dString
-        Dim Newdate As Date = datenew.AddSeconds(_UnixTimeStamp)
+        Dim Newdate As Date = New Date(1970, 1, 1, 0, 0, 0).AddSeconds(_UnixTimeStamp)
 
 
         Return Format(Newdate.ToLocalTime, "yyyyMMddHHmm")
@@ -1082,7 +1070,7 @@ fini:
             If DataRecord.hiRainRate = 0 AndAlso DataRecord.isVantagePro2 = False Then
                 ' A missing rain rate is estimated as rain per record times records per hour: 0.2
                 ' per record at 12 records per hour gives 2.4 per hour.
-                DataRecord.hiRainRate = CSng(DataRecord.rain * nbRecPerHour)
+                DataRecord.hiRainRate = DataRecord.rain * nbRecPerHour
             End If
 
             ' The cap is applied after the rain-rate estimate, so only the wind-run division below
@@ -1090,7 +1078,6 @@ fini:
             If nbRecPerHour > 255 Then nbRecPerHour = 255
 
             If DataRecord.barometer <> 0 Then
-                DataRecord.barometer = DataRecord.barometer
                 If DataRecord.sealevelpressure = 0 Then
                     ' Sea-level pressure is derived only when it was not supplied. Prel and Barom
                     ' are inverses, each shifting by 1 hPa per 8.3 m (1/8.3 = 0.120482): 1000 hPa
@@ -1101,8 +1088,6 @@ fini:
             Else
                 DataRecord.barometer = Barom(DataRecord.sealevelpressure, Altitude)
             End If
-
-            DataRecord.insideTemp = DataRecord.insideTemp
 
             ' Readings below -100 are treated as invalid and replaced by the last accepted values.
             If DataRecord.outsideTemp < -100 Then
@@ -1165,7 +1150,7 @@ fini:
 
             ' Speed divided by records per hour is the distance covered in one interval: a speed
             ' of 12 at 12 records per hour gives a run of 1.
-            DataRecord.windrun = CSng(DataRecord.windSpeed / nbRecPerHour)
+            DataRecord.windrun = DataRecord.windSpeed / nbRecPerHour
 
             ' Old_datarecord.recdateTZ is 0 before any record is loaded, and Substring on a string
             ' shorter than 8 digits would throw. The 9-digit value gives "1000" as year, "00" as
@@ -1399,7 +1384,7 @@ fini:
         ' http ://weather.uwyo.edu/upperair/indices.html
         Humidex = T
         ' The dew point is taken in kelvin. Example: T 30 with a dew point of 20 gives 37.6.
-        If T > 25 Then Humidex = Math.Round(T + 0.5555 * (6.11 * Math.Exp(5417.753 * (0.0036608 - 1 / (273.16 + Val(Prose)))) - 10.0), 1)
+        If T > 25 Then Humidex = Math.Round(T + 0.5555 * (6.11 * Math.Exp(5417.753 * (0.0036608 - 1 / (273.16 + Prose))) - 10.0), 1)
 
     End Function
 
@@ -1418,7 +1403,7 @@ fini:
         ' The frost point is capped at 0.
         If Ftemp > 0 Then Ftemp = 0
 
-        PF = Math.Round(CSng(Ftemp), 4)
+        PF = Math.Round(Ftemp, 4)
 
 
         Return PF
@@ -1501,14 +1486,7 @@ fini:
     ''' </summary>
     Private Shared Function TS2Datetime(ByVal TS As UInt64) As Date
 
-        Dim datex, datej As Date
-        datej = New Date(1970, 1, 1, 0, 0, 0, 0)
-
-        datex = datej.AddSeconds(TS)
-
-        TS2Datetime = datex
-
-        Return TS2Datetime
+        Return New Date(1970, 1, 1, 0, 0, 0, 0).AddSeconds(TS)
 
     End Function
 
