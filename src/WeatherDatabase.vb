@@ -226,7 +226,7 @@ Public Class WeatherDatabase
 
     Public Shared Function scharge_DB() As Boolean
 
-        Dim erreur As Boolean = False
+        Dim accepte As Boolean = False
 
         Dim Cde As String = ""
 
@@ -263,7 +263,7 @@ Public Class WeatherDatabase
 
             End Try
 
-            erreur = True
+            accepte = True
 
             ' These are the last accepted outdoor values. Calcul_standards puts them back when a
             ' reading comes in below -100.
@@ -290,7 +290,7 @@ Public Class WeatherDatabase
         GC.Collect()
 
 fini:
-        Return erreur
+        Return accepte
     End Function
 
     Public Shared Sub DéConnexion_DB()
@@ -401,7 +401,7 @@ fini:
     End Function
 
     Public Shared Function NouvelleTable() As Boolean
-        Dim Lacde, ordreD, ordreDMM, drpdb As String
+        Dim Lacde, ordreD, ordreDMM, ordreUse As String
 
 
         NouvelleTable = False
@@ -424,8 +424,8 @@ fini:
 
         End If
         If I_drv.Substring(0, 2) = "My" Then
-            drpdb = " USE " + I_db
-            cmd = New OdbcCommand(drpdb, Connection)
+            ordreUse = " USE " + I_db
+            cmd = New OdbcCommand(ordreUse, Connection)
             cmd.ExecuteNonQuery()
         End If
 
@@ -435,8 +435,8 @@ fini:
 
         Try
             If I_drv.Substring(0, 2) = "My" Then
-                drpdb = " USE " + I_db
-                cmd = New OdbcCommand(drpdb, Connection)
+                ordreUse = " USE " + I_db
+                cmd = New OdbcCommand(ordreUse, Connection)
                 cmd.ExecuteNonQuery()
             End If
 
@@ -483,8 +483,8 @@ fini:
             ordreDMM = "drop table MiniMaxi" + I_table + ";"
             Try
                 If I_drv.Substring(0, 2) = "My" Then
-                    drpdb = " USE " + I_db
-                    cmd = New OdbcCommand(drpdb, Connection)
+                    ordreUse = " USE " + I_db
+                    cmd = New OdbcCommand(ordreUse, Connection)
                     cmd.ExecuteNonQuery()
                 End If
 
@@ -538,11 +538,11 @@ fini:
     ''' that second attempt also fails.
     ''' </summary>
     Private Shared Function NouvelleTableMiniMaxi() As Boolean
-        Dim drpdb As String
+        Dim ordreUse As String
 
         If I_drv.Substring(0, 2) = "My" Then
-            drpdb = " USE " + I_db
-            cmd = New OdbcCommand(drpdb, Connection)
+            ordreUse = " USE " + I_db
+            cmd = New OdbcCommand(ordreUse, Connection)
             cmd.ExecuteNonQuery()
         End If
 
@@ -568,8 +568,8 @@ fini:
                 cmd = New OdbcCommand(ordreD, Connection)
                 cmd.ExecuteNonQuery()
                 If I_drv.Substring(0, 2) = "My" Then
-                    drpdb = " USE " + I_db
-                    cmd = New OdbcCommand(drpdb, Connection)
+                    ordreUse = " USE " + I_db
+                    cmd = New OdbcCommand(ordreUse, Connection)
                     cmd.ExecuteNonQuery()
                 End If
                 cmd = New OdbcCommand(ordre, Connection)
