@@ -1002,7 +1002,7 @@ fini:
 
     Public Shared Function Ts2Dat(ByRef _UnixTimeStamp As UInt64) As String
         'retourne une chaine de caractére depuis le timestamp
-        Dim Newdate As Date = New Date(1970, 1, 1, 0, 0, 0).AddSeconds(_UnixTimeStamp)
+        Dim Newdate As Date = TS2Datetime(_UnixTimeStamp)
 
 
         Return Format(Newdate, "yyyyMMddHHmm")
@@ -1013,7 +1013,7 @@ fini:
     ''' </summary>
     Public Shared Function Ts2DatTZ(ByRef _UnixTimeStamp As UInt64) As String
         'retourne une chaine de caractére depuis le timestamp
-        Dim Newdate As Date = New Date(1970, 1, 1, 0, 0, 0).AddSeconds(_UnixTimeStamp)
+        Dim Newdate As Date = TS2Datetime(_UnixTimeStamp)
 
 
         Return Format(Newdate.ToLocalTime, "yyyyMMddHHmm")
